@@ -139,7 +139,7 @@ Public Class PDFWriter
 
     Public Sub WriteSection(ByVal str As String) Implements IWriter.WriteSection
 
-        AddWriting("  " + str, 9, Color.DARK_GRAY, True)
+        AddWriting("  " + str, 9, Color.DarkGray, True)
     End Sub
 
     Public Sub WriteSectionError(ByVal str As String) Implements IWriter.WriteSectionError
