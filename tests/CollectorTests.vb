@@ -75,12 +75,26 @@ Public Class CollectorTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The first key on the path that does not exist yet: deleting it removes all that the test adds.
+    ''' </summary>
+    Private Shared Function FirstMissingKey(ByVal path As String) As String
+        Dim parts As String() = path.Split("\"c)
+        For i As Integer = 1 To parts.Length
+            Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey(String.Join("\", parts.Take(i)))
+            If key Is Nothing Then Return String.Join("\", parts.Take(i))
+            key.Close()
+        Next
+        Throw New InvalidOperationException(path + " exists already")
+    End Function
+
     <Fact>
     Public Sub GACCollectorListsTheRegisteredAssembliesSorted()
-        Const gacKey As String = "Software\Microsoft\Fusion\GACChangeNotification"
+        Const gacKey As String = "Software\Microsoft\Fusion\GACChangeNotification\Default"
+        Dim added As String = FirstMissingKey(gacKey)
         Assert.Equal("*** Error gathering GAC info.", RunCollector(New GACCollector(), "")(6))
 
-        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey(gacKey + "\Default")
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey(gacKey)
         Try
             For Each name As String In {"Beta,2.0.0.0,neutral,k2", "Alpha,1.0.0.0,neutral,k1", "Beta,1.0.0.0,neutral,k3", "Short,1.0"}
                 key.SetValue(name, "")
@@ -94,7 +108,7 @@ Public Class CollectorTests
                           Entry("Beta".PadRight(65), "version=2.0.0.0, key=k2")},
                          lines.Skip(6).Select(Function(l) l.Substring(3)))
         Finally
-            Registry.LocalMachine.DeleteSubKeyTree(gacKey)
+            Registry.LocalMachine.DeleteSubKeyTree(added)
         End Try
     End Sub
 
@@ -149,6 +163,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub RegistryCollectorListsAKeysValues()
+        Dim added As String = FirstMissingKey("Software\SirTest")
         Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\SirTest")
         key.SetValue("Colour", "blue")
         key.SetValue("Size", 3)
@@ -163,7 +178,7 @@ Public Class CollectorTests
                          Entries(lines).OrderBy(Function(l) l))
             Assert.Equal("*** Error gathering info for key Short", lines.Reverse().Skip(1).First())
         Finally
-            Registry.LocalMachine.DeleteSubKeyTree("Software\SirTest")
+            Registry.LocalMachine.DeleteSubKeyTree(added)
         End Try
     End Sub
 
