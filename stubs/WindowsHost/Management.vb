@@ -32,8 +32,8 @@ Namespace Global.System.Management
             End If
             Dim result As New List(Of ManagementObject)
             For Each row As DataRow In table.Rows
-                ' WQL compares strings without regard to case.
-                If Not m.Groups("prop").Success OrElse String.Equals(Convert.ToString(New ManagementObject(row, Nothing).Item(m.Groups("prop").Value)), _
+                ' WQL compares strings without regard to case; a property the class lacks throws.
+                If Not m.Groups("prop").Success OrElse String.Equals(Convert.ToString(row(m.Groups("prop").Value)), _
                                                                      m.Groups("value").Value, StringComparison.OrdinalIgnoreCase) Then
                     result.Add(New ManagementObject(row, selected))
                 End If
@@ -57,16 +57,14 @@ Namespace Global.System.Management
         End Sub
 
         ''' <summary>
-        ''' A property the query did not select, or the class does not have, throws; an empty one
-        ''' is Nothing.
+        ''' A property the query did not select, or this instance does not have, throws.
         ''' </summary>
         Default Public ReadOnly Property Item(ByVal propertyName As String) As Object
             Get
                 If (m_selected IsNot Nothing AndAlso Not m_selected.Contains(propertyName, StringComparer.OrdinalIgnoreCase)) _
-                   OrElse Not m_row.Table.Columns.Contains(propertyName) Then
+                   OrElse Not m_row.Table.Columns.Contains(propertyName) OrElse IsDBNull(m_row(propertyName)) Then
                     Throw New ArgumentException("Not found")
                 End If
-                If IsDBNull(m_row(propertyName)) Then Return Nothing
                 Return m_row(propertyName)
             End Get
         End Property
