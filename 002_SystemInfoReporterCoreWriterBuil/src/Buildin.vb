@@ -189,10 +189,10 @@ Public Class HTMLWriter
             ' exists within the division, not external to it. Thus, it needs its
             ' table closing before the DIV close method will close the rest of the tables
             ' and then the DIV.
-            If divPush = 3 Then
-                ' At depth 3 a category and a section are open, and the entry table inside the
-                ' innermost DIV (subC) is still open. That table is closed first so the tags
-                ' nest correctly.
+            If divPush = 2 OrElse divPush = 3 Then
+                ' At depth 3 a category and a section are open (at depth 2 a section alone), and
+                ' the entry table inside the innermost DIV (subC) is still open. That table is
+                ' closed first so the tags nest correctly.
                 SW.WriteLine("</table>" + vbCrLf)
             End If
             ' Every open DIV is closed, so a new category always starts at depth 0 and ends at
@@ -259,6 +259,11 @@ Public Class HTMLWriter
 
         ' Clear all Divs (make sure to close their associated tables)
         If divPush > 0 Then
+            ' At depth 2 or 3 a section's entry table is still open inside subC, and is closed
+            ' before the DIVs around it.
+            If divPush = 2 OrElse divPush = 3 Then
+                SW.WriteLine("</table>" + vbCrLf)
+            End If
             ' Every DIV still open is closed, leaving depth 0 before the page ends.
             For i As Integer = 1 To divPush
                 WriteDivClose()
