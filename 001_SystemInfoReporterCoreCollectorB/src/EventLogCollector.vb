@@ -64,7 +64,7 @@ Public Class EventLogCollector
                         ' unreachable machine or denied access; that lands in the middle catch
                         ' as a section error.
                         If System.Diagnostics.EventLog.Exists(EventLogEntry.Name, EventLogEntry.getMachineName) Then
-                            Dim EvtLog As New EventLog(EventLogEntry.Name, EventLogEntry.getMachineName)
+                            Using EvtLog As New EventLog(EventLogEntry.Name, EventLogEntry.getMachineName)
                             ' write entries from the event log
                             Try
                                 ' log the latest events that match our types
@@ -124,6 +124,7 @@ Public Class EventLogCollector
                                             "Error retrieving information for eveng log (" & ex.Message & ")", _
                                             m_writers)
                             End Try ' Write event long entries
+                            End Using
                         Else
                             ' The log name is not found on the target machine.
                             WritersHelper.WriteSectionError( _

@@ -58,6 +58,7 @@ Public Class GACCollector
                 ' the next line throws, and the exception is reported as the section error.
                 RegKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Fusion\GACChangeNotification\Default")
                 Dim fusionValues As String() = RegKey.GetValueNames()
+                RegKey.Close()
 
                 Dim listOfGACEntries As New List(Of GACEntry)
                 Dim txt As String

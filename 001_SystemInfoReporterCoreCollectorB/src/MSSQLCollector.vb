@@ -26,13 +26,15 @@ Public Class MSSQLCollector
             ' failed connection or query from stopping the remaining servers.
             Try
                 WritersHelper.WriteSection(entry.Server + ", " + entry.Database, m_writers)
+                Dim connection As SqlClient.SqlConnection = Nothing
+                Dim adapter As SqlClient.SqlDataAdapter = Nothing
                 Try
-                    Dim connection As SqlClient.SqlConnection = _
+                    connection = _
                       New SqlClient.SqlConnection(entry.getConnectionString)
                     connection.Open()
 
                     Dim set1 As DataSet = New DataSet()
-                    Dim adapter As SqlClient.SqlDataAdapter = _
+                    adapter = _
                       New SqlClient.SqlDataAdapter(entry.SQLQuery, connection)
                     ' Fill adds one DataTable per result set, so a batch of several SELECTs
                     ' produces several tables.
@@ -81,6 +83,10 @@ Public Class MSSQLCollector
                     WritersHelper.WriteEntryError( _
                       "Error retrieving MSSQL information for database (" + e.Message + ")", _
                       m_writers)
+                Finally
+                    ' A failed query leaves these set; on success they were disposed above.
+                    If adapter IsNot Nothing Then adapter.Dispose()
+                    If connection IsNot Nothing Then connection.Dispose()
                 End Try
 
             Catch e As Exception

@@ -57,6 +57,7 @@ Public Class RegistryCollector
                     For i As Integer = 0 To valueNames.GetUpperBound(0)
                         WritersHelper.WriteEntry(valueNames(i), Convert.ToString(rootKey.GetValue(valueNames(i))), m_writers)
                     Next
+                    rootKey.Close()
                 End If
             Catch e As Exception
                 ' Errors such as denied access are reported under this key's section, and the next

@@ -36,8 +36,8 @@ Public Class TCPPortCollector
                   "Error connecting to port (" + e.Message + ")", _
                   m_writers)
             Finally
-                ' The socket is closed as soon as reachability is known.
-                If tcp.Connected Then tcp.Close()
+                ' The socket is closed as soon as reachability is known, whether or not it connected.
+                If tcp IsNot Nothing Then tcp.Close()
                 tcp = Nothing
             End Try
             WritersHelper.WriteBlank(m_writers)

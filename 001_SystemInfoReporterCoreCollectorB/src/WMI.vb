@@ -48,9 +48,9 @@ Public Class WMICollector
             'in case of error
             Try
                'Create a searcher
-               With New ManagementObjectSearcher(wmiEntry.WMIQuery)
+               Using searcher As New ManagementObjectSearcher(wmiEntry.WMIQuery), results As ManagementObjectCollection = searcher.Get()
                   'Now for each mangement object do something
-                  For Each moEntry As ManagementObject In .Get()
+                  For Each moEntry As ManagementObject In results
 
                      'Now for each entry write a metric out
                      For i As Integer = 0 To wmiEntry.Metrics.Count - 1
@@ -97,8 +97,9 @@ Public Class WMICollector
 
                      'Make new lines once we are done
                      WritersHelper.WriteBlankEntry(m_writers)
+                     moEntry.Dispose()
                   Next
-               End With
+               End Using
 
             Catch ex As Exception
                'Error occurred

@@ -34,6 +34,7 @@ Public Class WinServicesCollector
                 ' Written after every service, including failed ones, so each service's entries
                 ' stay grouped.
                 WritersHelper.WriteBlankEntry(m_writers)
+                sc(i).Dispose()
             Next
         Catch e As Exception
             WritersHelper.WriteSectionError( _

@@ -9,6 +9,7 @@ Namespace Global.System.Management
     ''' "WHERE Prop = 'value'", with the rows of that class's table. Any other query throws.
     ''' </summary>
     Public Class ManagementObjectSearcher
+        Inherits ComponentModel.Component
 
         Private Shared ReadOnly wql As New Regex( _
             "^\s*SELECT\s+(?<props>\*|\w+(\s*,\s*\w+)*)\s+FROM\s+(?<class>\w+)(\s+WHERE\s+(?<prop>\w+)\s*=\s*'(?<value>[^']*)')?\s*$", _
@@ -20,7 +21,7 @@ Namespace Global.System.Management
             m_query = queryString
         End Sub
 
-        Public Function [Get]() As List(Of ManagementObject)
+        Public Function [Get]() As ManagementObjectCollection
             Dim m As Match = wql.Match(m_query)
             If Not m.Success Then Throw New ArgumentException("Invalid query")
             Dim table As DataTable = HostData.Read().Tables(m.Groups("class").Value)
@@ -30,7 +31,7 @@ Namespace Global.System.Management
             If m.Groups("props").Value <> "*" Then
                 selected = m.Groups("props").Value.Split(","c).Select(Function(p) p.Trim()).ToArray()
             End If
-            Dim result As New List(Of ManagementObject)
+            Dim result As New ManagementObjectCollection
             For Each row As DataRow In table.Rows
                 ' WQL compares strings without regard to case; a property the class lacks throws.
                 If Not m.Groups("prop").Success OrElse String.Equals(Convert.ToString(row(m.Groups("prop").Value)), _
@@ -44,9 +45,22 @@ Namespace Global.System.Management
     End Class
 
     ''' <summary>
+    ''' The instances a query found; they hold nothing to release.
+    ''' </summary>
+    Public Class ManagementObjectCollection
+        Inherits List(Of ManagementObject)
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+
+    End Class
+
+    ''' <summary>
     ''' One instance: a row of its class's table.
     ''' </summary>
     Public Class ManagementObject
+        Inherits ComponentModel.Component
 
         Private ReadOnly m_row As DataRow
         Private ReadOnly m_selected As String()

@@ -30,6 +30,7 @@ Namespace Global.System.ServiceProcess
     ''' by their enum names.
     ''' </summary>
     Public Class ServiceController
+        Inherits ComponentModel.Component
 
         Private ReadOnly m_row As DataRow
 
