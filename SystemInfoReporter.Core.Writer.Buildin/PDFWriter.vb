@@ -115,7 +115,7 @@ Public Class PDFWriter
 
         ' Tabulate all items in the ID string to 25-character list. This gives the optical
         ' illusion of a table.
-        AddWriting("    " + id.PadRight(25, CChar(" ")) + "   " + value, 7)
+        AddWriting("    " + id.PadRight(25, " "c) + "   " + value, 7)
     End Sub
 
     Public Sub WriteEntryError(ByVal str As String) Implements IWriter.WriteEntryError
@@ -183,12 +183,9 @@ Public Class PDFWriter
                             Optional ByVal bold As Boolean = False, _
                             Optional ByVal underlined As Boolean = False, Optional ByVal center As Boolean = False)
         Dim f As Font
-        Dim ch As Chunk
         ' NORMAL is 0, so Or-ing in BOLD and UNDERLINE sets each flag independently.
         Dim style As Integer = Font.NORMAL
         Dim p As Paragraph
-
-        f = Nothing
 
         ' Make composite font style
         If bold Then style = style Or Font.BOLD
@@ -196,10 +193,9 @@ Public Class PDFWriter
 
         ' Every line uses Courier. The column padding in WriteEntry depends on a monospaced
         ' font.
-        f = (FontFactory.GetFont(FontFactory.COURIER, size, style, color))
+        f = FontFactory.GetFont(FontFactory.COURIER, size, style, color)
 
         ' Set text with font
-        ch = New Chunk(str, f)
         p = New Paragraph(str, f)
 
         ' If we want center:

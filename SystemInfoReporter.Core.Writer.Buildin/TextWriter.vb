@@ -104,7 +104,7 @@ Public Class TextWriter
 
         ' Tabulate all items in the ID string to 25-character list. This gives the optical
         ' illusion of a table.
-        SW.WriteLine("   " + id.PadRight(25, CChar(" ")) + "      " + value)
+        SW.WriteLine("   " + id.PadRight(25, " "c) + "      " + value)
     End Sub
 
     Public Sub WriteEntryError(ByVal str As String) Implements IWriter.WriteEntryError
