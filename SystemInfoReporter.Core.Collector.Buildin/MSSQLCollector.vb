@@ -33,12 +33,12 @@ Public Class MSSQLCollector
                       New SqlClient.SqlConnection(entry.getConnectionString)
                     connection.Open()
 
-                    Dim set1 As DataSet = New DataSet()
+                    Dim ds As New DataSet
                     adapter = _
                       New SqlClient.SqlDataAdapter(entry.SQLQuery, connection)
                     ' Fill adds one DataTable per result set, so a batch of several SELECTs
                     ' produces several tables.
-                    adapter.Fill(set1)
+                    adapter.Fill(ds)
                     adapter.Dispose()
                     adapter = Nothing
                     connection.Close()
@@ -47,12 +47,12 @@ Public Class MSSQLCollector
 
                     Dim i As Integer
 
-                    For j As Integer = 0 To set1.Tables.Count - 1
-                        For i = 0 To set1.Tables(j).Rows.Count - 1
+                    For j As Integer = 0 To ds.Tables.Count - 1
+                        For i = 0 To ds.Tables(j).Rows.Count - 1
                             ' Every returned table needs a "content" column. Without it this
                             ' lookup throws, and the rest of this server's output is replaced by
                             ' the entry error.
-                            Dim section As String = Convert.ToString(set1.Tables(j).Rows(i).Item("content"))
+                            Dim section As String = Convert.ToString(ds.Tables(j).Rows(i).Item("content"))
                             ' Only these three values add a heading. A row with any other value is
                             ' still printed, just without one.
                             Select Case section
@@ -64,13 +64,13 @@ Public Class MSSQLCollector
                                     WritersHelper.WriteEntry("Table Information", m_writers)
                             End Select
 
-                            For c As Integer = 0 To set1.Tables(j).Columns.Count - 1
+                            For c As Integer = 0 To ds.Tables(j).Columns.Count - 1
                                 ' The marker column is skipped regardless of case, so "Content" or
                                 ' "CONTENT" is not printed either.
-                                If set1.Tables(j).Columns(c).ColumnName.ToLower() <> "content" Then
+                                If ds.Tables(j).Columns(c).ColumnName.ToLower() <> "content" Then
                                     WritersHelper.WriteEntry( _
-                                      set1.Tables(j).Columns(c).ColumnName, _
-                                      SON(set1.Tables(j).Rows(i).Item(c)), _
+                                      ds.Tables(j).Columns(c).ColumnName, _
+                                      StringOrNull(ds.Tables(j).Rows(i).Item(c)), _
                                       m_writers)
                                 End If
                             Next
@@ -119,13 +119,13 @@ Public Class MSSQLCollector
     ''' </summary>
     Protected Sub ReadConfiguration(ByVal fName As String)
         Try
-            Dim set1 As DataSet = New DataSet()
-            set1.ReadXml(fName)
+            Dim ds As New DataSet
+            ds.ReadXml(fName)
             m_entries = New List(Of MSSQLEntry)
             ' A file with no MSSQLServer element has no such table, so this throws and is recorded
             ' as a configuration error.
-            For row As Integer = 0 To set1.Tables("MSSQLServer").Rows.Count - 1
-                With set1.Tables("MSSQLServer").Rows(row)
+            For row As Integer = 0 To ds.Tables("MSSQLServer").Rows.Count - 1
+                With ds.Tables("MSSQLServer").Rows(row)
                     ' All seven columns must exist. UseIntegratedSecurity is read as text, so only
                     ' "true" or "false" in any case converts, and other text fails the whole file.
                     m_entries.Add( _
@@ -139,8 +139,8 @@ Public Class MSSQLCollector
                       Convert.ToString(.Item("SQLQuery"))))
                 End With
             Next
-            set1.Dispose()
-            set1 = Nothing
+            ds.Dispose()
+            ds = Nothing
             ' Cleared only after every row has loaded, so a partly built m_entries is never run.
             m_error = ""
         Catch e As Exception
@@ -153,7 +153,7 @@ Public Class MSSQLCollector
     ''' DBNull and Nothing become "&lt;null&gt;" so they stay distinguishable from an empty value.
     ''' Convert.ToString would turn DBNull into an empty string.
     ''' </summary>
-    Protected Function SON(ByVal o As Object) As String
+    Protected Function StringOrNull(ByVal o As Object) As String
         If IsDBNull(o) OrElse o Is Nothing Then
             Return "<null>"
         End If

@@ -18,7 +18,7 @@ Public Class PingCollector
             Return
         End If
         For Each entry As PingEntry In m_entries
-            Dim ping As Net.NetworkInformation.Ping = New Net.NetworkInformation.Ping()
+            Dim ping As New Net.NetworkInformation.Ping()
             Try
                 WritersHelper.WriteSection(entry.Name + " (" + entry.Address + ")", m_writers)
                 ' Send blocks until a reply arrives or the default timeout runs out, so an
@@ -71,19 +71,19 @@ Public Class PingCollector
     ''' </summary>
     Protected Sub ReadConfiguration(ByVal fName As String)
         Try
-            Dim set1 As DataSet = New DataSet()
-            set1.ReadXml(fName)
+            Dim ds As New DataSet
+            ds.ReadXml(fName)
             m_entries = New List(Of PingEntry)
-            For row As Integer = 0 To set1.Tables("PingAddress").Rows.Count - 1
-                With set1.Tables("PingAddress").Rows(row)
+            For row As Integer = 0 To ds.Tables("PingAddress").Rows.Count - 1
+                With ds.Tables("PingAddress").Rows(row)
                     m_entries.Add( _
                       New PingEntry( _
                         Convert.ToString(.Item("Name")), _
                         Convert.ToString(.Item("Address"))))
                 End With
             Next
-            set1.Dispose()
-            set1 = Nothing
+            ds.Dispose()
+            ds = Nothing
             m_error = ""
         Catch e As Exception
             m_error = e.ToString

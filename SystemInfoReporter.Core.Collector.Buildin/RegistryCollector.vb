@@ -91,19 +91,19 @@ Public Class RegistryCollector
     ''' </summary>
     Protected Sub ReadConfiguration(ByVal fName As String)
         Try
-            Dim set1 As DataSet = New DataSet()
-            set1.ReadXml(fName)
+            Dim ds As New DataSet
+            ds.ReadXml(fName)
             m_entries = New List(Of RegistryEntry)
-            For row As Integer = 0 To set1.Tables("RegistrySection").Rows.Count - 1
-                With set1.Tables("RegistrySection").Rows(row)
+            For row As Integer = 0 To ds.Tables("RegistrySection").Rows.Count - 1
+                With ds.Tables("RegistrySection").Rows(row)
                     m_entries.Add( _
                       New RegistryEntry( _
                       Convert.ToString(.Item("Name")), _
                       Convert.ToString(.Item("Location"))))
                 End With
             Next
-            set1.Dispose()
-            set1 = Nothing
+            ds.Dispose()
+            ds = Nothing
             m_error = ""
         Catch e As Exception
             m_error = e.ToString

@@ -64,11 +64,11 @@ Public Class TCPPortCollector
     ''' </summary>
     Protected Sub ReadConfiguration(ByVal fName As String)
         Try
-            Dim set1 As DataSet = New DataSet()
-            set1.ReadXml(fName)
+            Dim ds As New DataSet
+            ds.ReadXml(fName)
             m_entries = New List(Of TCPPortEntry)
-            For row As Integer = 0 To set1.Tables("ServerPort").Rows.Count - 1
-                With set1.Tables("ServerPort").Rows(row)
+            For row As Integer = 0 To ds.Tables("ServerPort").Rows.Count - 1
+                With ds.Tables("ServerPort").Rows(row)
                     m_entries.Add( _
                       New TCPPortEntry( _
                         Convert.ToString(.Item("Name")), _
@@ -76,8 +76,8 @@ Public Class TCPPortCollector
                         Convert.ToInt32(.Item("Port"))))
                 End With
             Next
-            set1.Dispose()
-            set1 = Nothing
+            ds.Dispose()
+            ds = Nothing
             m_error = ""
         Catch e As Exception
             m_error = e.ToString
