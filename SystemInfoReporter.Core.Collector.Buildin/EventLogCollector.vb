@@ -65,65 +65,65 @@ Public Class EventLogCollector
                         ' as a section error.
                         If System.Diagnostics.EventLog.Exists(EventLogEntry.Name, EventLogEntry.getMachineName) Then
                             Using EvtLog As New EventLog(EventLogEntry.Name, EventLogEntry.getMachineName)
-                            ' write entries from the event log
-                            Try
-                                ' log the latest events that match our types
-                                Dim eventsWritten As Integer = 0
-                                ' Entries are indexed oldest first, so counting down from
-                                ' Count - 1 visits the newest events first.
-                                Dim intEvent As Integer = EvtLog.Entries.Count - 1
-                                ' The loop stops after Number matches or after the oldest
-                                ' entry. With "all", Number is Integer.MaxValue, so every
-                                ' matching event is written; zero or a negative Number writes
-                                ' none.
-                                While eventsWritten < EventLogEntry.Number AndAlso intEvent >= 0
-                                    ' Matching is on the EntryType enum name, such as "Error",
-                                    ' "Warning" or "Information". Skipped events do not count
-                                    ' toward Number.
-                                    If EventLogEntry.isTypeIncluded(EvtLog.Entries(intEvent).EntryType.ToString) Then
-                                        eventsWritten = eventsWritten + 1
+                                ' write entries from the event log
+                                Try
+                                    ' log the latest events that match our types
+                                    Dim eventsWritten As Integer = 0
+                                    ' Entries are indexed oldest first, so counting down from
+                                    ' Count - 1 visits the newest events first.
+                                    Dim intEvent As Integer = EvtLog.Entries.Count - 1
+                                    ' The loop stops after Number matches or after the oldest
+                                    ' entry. With "all", Number is Integer.MaxValue, so every
+                                    ' matching event is written; zero or a negative Number writes
+                                    ' none.
+                                    While eventsWritten < EventLogEntry.Number AndAlso intEvent >= 0
+                                        ' Matching is on the EntryType enum name, such as "Error",
+                                        ' "Warning" or "Information". Skipped events do not count
+                                        ' toward Number.
+                                        If EventLogEntry.isTypeIncluded(EvtLog.Entries(intEvent).EntryType.ToString) Then
+                                            eventsWritten = eventsWritten + 1
 
-                                        WritersHelper.WriteEntry( _
-                                                "Date/Time", _
-                                                EvtLog.Entries(intEvent).TimeWritten.ToString, _
-                                                m_writers)
+                                            WritersHelper.WriteEntry( _
+                                                    "Date/Time", _
+                                                    EvtLog.Entries(intEvent).TimeWritten.ToString, _
+                                                    m_writers)
 
-                                        WritersHelper.WriteEntry( _
-                                                "Type", _
-                                                EvtLog.Entries(intEvent).EntryType.ToString, _
-                                                m_writers)
-                                        WritersHelper.WriteEntry( _
-                                                "Source", _
-                                                EvtLog.Entries(intEvent).Source, _
-                                                m_writers)
-                                        WritersHelper.WriteEntry( _
-                                                "Category", _
-                                                EvtLog.Entries(intEvent).Category, _
-                                                m_writers)
-                                        WritersHelper.WriteEntry( _
-                                                "User", _
-                                                EvtLog.Entries(intEvent).UserName, _
-                                                m_writers)
-                                        WritersHelper.WriteEntry( _
-                                                "Text", _
-                                                EvtLog.Entries(intEvent).Message, _
-                                                m_writers)
-                                        ' Separates events; unlike the file lists, one also
-                                        ' follows the last event.
-                                        WritersHelper.WriteBlankEntry(m_writers)
-                                    End If
+                                            WritersHelper.WriteEntry( _
+                                                    "Type", _
+                                                    EvtLog.Entries(intEvent).EntryType.ToString, _
+                                                    m_writers)
+                                            WritersHelper.WriteEntry( _
+                                                    "Source", _
+                                                    EvtLog.Entries(intEvent).Source, _
+                                                    m_writers)
+                                            WritersHelper.WriteEntry( _
+                                                    "Category", _
+                                                    EvtLog.Entries(intEvent).Category, _
+                                                    m_writers)
+                                            WritersHelper.WriteEntry( _
+                                                    "User", _
+                                                    EvtLog.Entries(intEvent).UserName, _
+                                                    m_writers)
+                                            WritersHelper.WriteEntry( _
+                                                    "Text", _
+                                                    EvtLog.Entries(intEvent).Message, _
+                                                    m_writers)
+                                            ' Separates events; unlike the file lists, one also
+                                            ' follows the last event.
+                                            WritersHelper.WriteBlankEntry(m_writers)
+                                        End If
 
-                                    ' The index drops for every entry, matched or not, so the
-                                    ' loop always ends.
-                                    intEvent = intEvent - 1
-                                End While
-                            Catch ex As Exception
-                                ' A failure while reading keeps the events already written and
-                                ' ends only this log.
-                                WritersHelper.WriteEntryError( _
-                                            "Error retrieving information for eveng log (" & ex.Message & ")", _
-                                            m_writers)
-                            End Try ' Write event long entries
+                                        ' The index drops for every entry, matched or not, so the
+                                        ' loop always ends.
+                                        intEvent = intEvent - 1
+                                    End While
+                                Catch ex As Exception
+                                    ' A failure while reading keeps the events already written and
+                                    ' ends only this log.
+                                    WritersHelper.WriteEntryError( _
+                                                "Error retrieving information for eveng log (" & ex.Message & ")", _
+                                                m_writers)
+                                End Try ' Write event long entries
                             End Using
                         Else
                             ' The log name is not found on the target machine.
